@@ -1,0 +1,3 @@
+Public Class GetUserRequest
+    Public Property sessionGuid As String
+End Class
