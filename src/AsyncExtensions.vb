@@ -17,6 +17,7 @@ Module AsyncExtensions
     ''' <exception cref="ArgumentNullException">
     ''' If no task was specified.
     ''' </exception>
+    <Extension()>
     Public Function AsApm(Of T)(task As Task(Of T), callback As AsyncCallback, state As Object) As IAsyncResult
         If task Is Nothing Then
             Throw New ArgumentNullException("Async Task: task parameter")

@@ -82,3 +82,8 @@ Public Class BO_WebServiceException
 
 
 End Class
+
+Public Enum SOAP_Code
+    Server
+    Client
+End Enum

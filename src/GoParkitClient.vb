@@ -5,7 +5,7 @@ Imports System.Net.Http.Formatting
 Imports System.Net.Http.Headers
 Imports Newtonsoft.Json
 
-Public Class GoParkitClient
+Partial Public Class GoParkitClient
     Inherits ParkingSystemClient
 
     Public Sub New(ByVal application As System.Web.HttpApplicationState, ByVal errorHandler As IErrorHandler)
@@ -13,7 +13,7 @@ Public Class GoParkitClient
     End Sub
 
     Public Overrides Async Function CheckVehicleAsync(ByVal request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
-        Return Await SearchParkingTicket(request.RegistrationNumber)
+        Return Await SearchParkingTicket(request.RegNumber)
     End Function
 
     Public Shared Sub ReadConfig(ByVal application As System.Web.HttpApplicationState, ByVal configReader As System.Configuration.AppSettingsReader)
@@ -53,54 +53,6 @@ Public Class GoParkitClient
             ticketDataList.Add(parameterList)
         Next
         Return ticketDataList
-    End Function
-
-    Private Async Function SearchParkingTicket(ByVal registrationNumber As String) As Task(Of ParkingPaymentResponse)
-        Dim loginRequest As GetLoginRequest = New GetLoginRequest()
-        loginRequest.username = My.Settings.GoParkitTokenUsername
-        loginRequest.password = My.Settings.GoParkitTokenPassword
-
-        ' A new login runs on every vehicle check, and the token is used only for the status call
-        ' below.
-        Dim loginToken As String = Await Authenticate(_application("GoParkitClient"), loginRequest)
-
-        'check if vehicle has parking ticket
-        Dim checkVehicleRequest As GetStatusRequest = New GetStatusRequest()
-        checkVehicleRequest.car.registrationNumber = registrationNumber
-
-        Dim parkCheckResponse As ParkCheckResponse = Await CheckVehicleAsync(_application("GoParkitClient"), loginToken, checkVehicleRequest)
-
-        Dim response As ParkingPaymentResponse = New ParkingPaymentResponse()
-        response.RegistrationNumber = registrationNumber
-
-        response.IsParked = False
-        ' Only one or more returned sessions count as paid. A null response, null data or an empty
-        ' list all give IsParked False.
-        If parkCheckResponse Is Nothing = False AndAlso parkCheckResponse.data Is Nothing = False AndAlso parkCheckResponse.data.Count >= 1 Then
-            response.Message = "Parking check succcessful"
-            response.IsParked = True
-            response.TicketDataList = MapResponse(parkCheckResponse.data)
-        Else
-            response.IsParked = False
-            response.Message = "Customer did not pay for parking"
-        End If
-
-        Return response
-    End Function
-
-    Private Shared Async Function Authenticate(ByVal client As HttpClient, ByVal request As GetLoginRequest) As Task(Of String)
-        'login to parkit
-        Dim response As HttpResponseMessage = Await client.PostAsync("mikayacloud/rest/security/login", request, New System.Net.Http.Formatting.JsonMediaTypeFormatter)
-
-        If response.IsSuccessStatusCode = True Then
-            Dim getLoginResponse As GetLoginResponse = Await response.Content.ReadAsAsync(Of GetLoginResponse)
-            Return getLoginResponse.token
-        Else
-            ' A failed login throws with the provider's failure body as the message, so no status
-            ' check is made.
-            Dim loginFailureResponse As GetLoginFailureResponse = Await response.Content.ReadAsAsync(Of GetLoginFailureResponse)
-            Throw New Exception(JsonConvert.SerializeObject(loginFailureResponse))
-        End If
     End Function
 
     Private Shared Function CreateClient(ByVal url As String) As HttpClient

@@ -9,7 +9,7 @@ Imports System.Net.Http.Headers
 ''' Checks PayByText over GET. The reply body is not plain JSON; it starts with "responseCode=N,
 ''' responseText=", and success and failure replies are parsed differently.
 ''' </summary>
-Public Class ParkByTextClient
+Partial Public Class ParkByTextClient
     Inherits ParkingSystemClient
     Public Overrides Async Function InvokeParkSystem(ByVal RegNumber As String, originalRequest As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
         Dim responseObject As New ParkingPaymentResponse

@@ -5,7 +5,7 @@ Imports System.Net.Http.Headers
 Imports System.Web
 Imports Newtonsoft.Json
 
-Public Class ParkByTextClient
+Partial Public Class ParkByTextClient
     Inherits ParkingSystemClient
 
     Public Sub New(application As HttpApplicationState, errorHandler As IErrorHandler)

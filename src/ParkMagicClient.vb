@@ -12,7 +12,7 @@ Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports System.Xml
 
-Public Class ParkMagicClient
+Partial Public Class ParkMagicClient
     Inherits ParkingSystemClient
     Private doBarcodeCheck As Boolean
     Private useBarcode As Boolean = False
@@ -36,36 +36,6 @@ Public Class ParkMagicClient
                 vehicleReference = request.Barcode    'throw barcode check out the window if a matching plate number is found
                 parkMagicData = Await InvokeParkMagic(vehicleReference, request)
             End If
-        End If
-
-        Return parkMagicData
-    End Function
-
-    Private Async Function InvokeParkMagic(vehicleReference As String, request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
-        Dim parkMagicData As ParkingPaymentResponse
-        Dim parkMagicDataXML As String
-        Dim client As HttpClient = CType(application("parkMagicClient"), HttpClient)
-        Dim parkMagicRequest As XmlDocument = EncodeRequest(vehicleReference, request)
-
-        errorHandler.BuildLogString("Calling ParkMagic API by posting the following xml data to '" + client.BaseAddress.ToString + "':")
-        errorHandler.BuildLogString(parkMagicRequest.OuterXml)
-
-        Dim content As StringContent = New StringContent(parkMagicRequest.OuterXml, Encoding.UTF8, "application/xml")
-        Dim httpResponse As HttpResponseMessage = Await client.PostAsync(client.BaseAddress, content)
-        Dim docString = Await httpResponse.Content.ReadAsStringAsync()
-        errorHandler.BuildLogString("Response from ParkMagic API:")
-        errorHandler.BuildLogString(docString)
-
-        If (httpResponse.IsSuccessStatusCode = True) Then
-            parkMagicDataXML = docString
-            parkMagicData = ProcessResponse(parkMagicDataXML)
-        Else
-            Dim msg As String = String.Format("Error invoking the ParkMagic API, status code '{0}'", httpResponse.StatusCode)
-
-            errorHandler.BuildLogString(msg)
-            parkMagicData = New ParkingPaymentResponse()
-            parkMagicData.response_code = 2
-            parkMagicData.response_message = msg
         End If
 
         Return parkMagicData

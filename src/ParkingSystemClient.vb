@@ -5,7 +5,7 @@ Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports System.Data.SqlClient
 
-Public Class ParkingSystemClient
+Partial Public Class ParkingSystemClient
     Protected application As HttpApplicationState
     Protected errorHandler As IErrorHandler
 

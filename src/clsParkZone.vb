@@ -102,7 +102,7 @@ Public Class PayZoneClient
 
         Catch ex As Exception
             errorHandler.BuildLogString("Error invoking the Payzone API")
-            errorHandler.HandleError(ex)
+            errorHandler.ProcessError("Payzone", ex)
             Return vbNullString
         End Try
     End Function

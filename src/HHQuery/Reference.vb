@@ -395,6 +395,9 @@ Namespace HHQuery
         End Property
     End Class
     
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")>  _
+    Public Delegate Sub getDataForHandheldCompletedEventHandler(ByVal sender As Object, ByVal e As getDataForHandheldCompletedEventArgs)
+    
     ''' <summary>
     ''' Completion data for getDataForHandheldAsync. results is the base class's result array, and
     ''' element 0 holds the response.
@@ -422,6 +425,9 @@ Namespace HHQuery
             End Get
         End Property
     End Class
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")>  _
+    Public Delegate Sub ValidateTicketRangeAllocationCompletedEventHandler(ByVal sender As Object, ByVal e As ValidateTicketRangeAllocationCompletedEventArgs)
     
     ''' <summary>
     ''' Completion data for ValidateTicketRangeAllocationAsync. Result follows the same rethrow rule

@@ -308,6 +308,9 @@ Namespace New_mPark
         End Property
     End Class
     
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")>  _
+    Public Delegate Sub getVirtualPermitByPlateNumberCompletedEventHandler(ByVal sender As Object, ByVal e As getVirtualPermitByPlateNumberCompletedEventArgs)
+    
     ''' <summary>
     ''' Reading Result rethrows Error after a failure and throws after a cancellation. Element 0 of
     ''' results is the permit array, which may be Nothing.

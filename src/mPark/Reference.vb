@@ -300,4 +300,27 @@ Namespace mPark
         End Property
     End Class
     
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0")>  _
+    Public Delegate Sub getVirtualPermitByPlateNumberCompletedEventHandler(ByVal sender As Object, ByVal e As getVirtualPermitByPlateNumberCompletedEventArgs)
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Web.Services", "4.8.3752.0"),  _
+     System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.ComponentModel.DesignerCategoryAttribute("code")>  _
+    Public Class getVirtualPermitByPlateNumberCompletedEventArgs
+        Inherits System.ComponentModel.AsyncCompletedEventArgs
+        
+        Private results() As Object
+        
+        Friend Sub New(ByVal results() As Object, ByVal exception As System.Exception, ByVal cancelled As Boolean, ByVal userState As Object)
+            MyBase.New(exception, cancelled, userState)
+            Me.results = results
+        End Sub
+        
+        Public ReadOnly Property Result() As virtualPermitObject()
+            Get
+                Me.RaiseExceptionIfNecessary
+                Return CType(Me.results(0),virtualPermitObject())
+            End Get
+        End Property
+    End Class
 End Namespace
