@@ -1,5 +1,6 @@
 #!/usr/bin/env bash
-# Builds and starts the service on http://127.0.0.1:8080/ (nginx -> fastcgi-mono-server4 -> src/).
+# Builds and starts the stand-ins of stubs/, then the service on http://127.0.0.1:8080/
+# (nginx -> fastcgi-mono-server4 -> src/).
 # "bash start.sh stop" stops what it started.
 set -e
 cd "$(dirname "$0")"
@@ -14,7 +15,12 @@ if [ "$1" = stop ]; then stop; exit 0; fi
 stop
 
 dotnet build src/App.vbproj -nologo -v q
+dotnet build stubs/Stubs.vbproj -nologo -v q
 mkdir -p "$run" logs
+
+mono stubs/bin/Stubs.exe > "$run/stubs.log" 2>&1 &
+echo $! > "$run/stubs.pid"
+for i in $(seq 1 30); do grep -q "stand-ins ready" "$run/stubs.log" && break; sleep 1; done
 
 cat > "$run/nginx.conf" <<CONF
 pid $run/nginx.pid;
