@@ -15,7 +15,7 @@ Partial Public Class ParkingSystemClient
     End Sub
 
     Public Overridable Async Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
-
+        Return Await InvokeParkSystem(request.RegNumber, request)
     End Function
 
     Public Overridable Function BeginCheckVehicle(request As ParkingCheckRequest, ac As AsyncCallback, state As Object) As IAsyncResult

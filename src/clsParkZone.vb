@@ -27,7 +27,7 @@ Public Class PayZoneClient
         Dim parkingResponse As ParkingPaymentResponse
 
         Dim parkRequestXML As String = EncodeParkingRequest(request)
-        Dim host As System.Net.IPAddress = FindRex(CInt(application("PayzoneBroadcastPort")))
+        Dim host As System.Net.IPAddress = FindRex(IPAddress.Parse(CStr(application("PayzoneBroadcastAddress"))), CInt(application("PayzoneBroadcastPort")))
 
         'The Payzone API's definition for the nested CDATA node validatePark contains a space between 'paytag' and '_validatepark'. This has to be 
         'Removed in order for the client to call the payzone API.
@@ -82,7 +82,7 @@ Public Class PayZoneClient
             Dim encoder As UTF8Encoding = New UTF8Encoding()
             Dim xmlBytes As Byte() = encoder.GetBytes(requestXml)
             Dim xmlLength As Int32 = xmlBytes.Length
-            Dim response(1023) As Byte
+            Dim response() As Byte
             Dim sbResponse As StringBuilder = New StringBuilder()
             ns.Write(BitConverter.GetBytes(xmlLength), 0, 4)
             'data is sent to the Rex connection buffer once the message body is equal to or greater than 16kb
@@ -92,9 +92,16 @@ Public Class PayZoneClient
             Dim sizeBuffer = New Byte(3) {}
             Dim bytes As Integer = ns.Read(sizeBuffer, 0, 4)
             Dim resposeXMLLength As Integer = BitConverter.ToInt32(sizeBuffer, 0)
-            bytes = ns.Read(response, 0, resposeXMLLength)
+            ' The reply can arrive in several reads, so the buffer is filled to the announced length.
+            response = New Byte(resposeXMLLength - 1) {}
+            bytes = 0
+            Do
+                Dim read As Integer = ns.Read(response, bytes, resposeXMLLength - bytes)
+                If read = 0 Then Exit Do
+                bytes += read
+            Loop While bytes < resposeXMLLength
 
-            sbResponse.Append(encoder.GetString(response))
+            sbResponse.Append(encoder.GetString(response, 0, bytes))
             'Must Flush the stream after a response
             ns.Flush()
             client.Close()
@@ -198,17 +205,20 @@ Public Class PayZoneClient
         application("PayzoneUserName") = CStr(configReader.GetValue("PayzoneUserName", GetType(String)))
         application("PayzonePassWord") = CStr(configReader.GetValue("PayzonePassWord", GetType(String)))
         application("PayzoneClientName") = CStr(configReader.GetValue("PayzoneClientName", GetType(String)))
+        For Each key As String In {"PayzoneBroadcastAddress", "PayzoneBroadcastPort", "PayzonePort", "PayzoneProductId", "PayzoneClientId"}
+            application(key) = CStr(configReader.GetValue(key, GetType(String)))
+        Next
         application("PayZoneClient") = CreateClient(payzoneUrl)
 
     End Sub
 
-    Private Shared Function FindRex(broadcastPort As Integer) As IPAddress
-        Dim s As Socket = New Socket(SocketType.Dgram, ProtocolType.Udp)
+    Private Shared Function FindRex(broadcastAddress As IPAddress, broadcastPort As Integer) As IPAddress
+        Dim s As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
         s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
         s.ReceiveTimeout = 10000
 
-        Dim bCastIp As IPEndPoint = New IPEndPoint(IPAddress.Broadcast, broadcastPort)
+        Dim bCastIp As IPEndPoint = New IPEndPoint(broadcastAddress, broadcastPort)
         Dim message As Byte() = System.Text.Encoding.ASCII.GetBytes("REX HELLO")
         s.SendTo(message, bCastIp)
 

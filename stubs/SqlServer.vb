@@ -16,16 +16,12 @@ Module SqlServer
     Public Sub Start(ByVal port As Integer)
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
-        Dim acceptLoop As New Thread(Sub()
-                                         While True
-                                             Dim client As TcpClient = listener.AcceptTcpClient()
-                                             Dim worker As New Thread(Sub() Serve(client))
-                                             worker.IsBackground = True
-                                             worker.Start()
-                                         End While
-                                     End Sub)
-        acceptLoop.IsBackground = True
-        acceptLoop.Start()
+        Background(Sub()
+                       While True
+                           Dim client As TcpClient = listener.AcceptTcpClient()
+                           Background(Sub() Serve(client))
+                       End While
+                   End Sub)
     End Sub
 
     ''' <summary>
@@ -77,7 +73,7 @@ Module SqlServer
         Return message.ToArray()
     End Function
 
-    Private Function ReadExactly(ByVal stream As Stream, ByVal count As Integer) As Byte()
+    Public Function ReadExactly(ByVal stream As Stream, ByVal count As Integer) As Byte()
         Dim buffer(count - 1) As Byte
         Dim done As Integer = 0
         While done < count
