@@ -20,15 +20,7 @@ Module PayzoneRex
                            End If
                        End While
                    End Sub)
-
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Background(Sub()
-                       While True
-                           Dim client As TcpClient = listener.AcceptTcpClient()
-                           Background(Sub() Serve(client))
-                       End While
-                   End Sub)
+        ListenTcp(port, AddressOf Serve)
     End Sub
 
     Private Sub Serve(ByVal client As TcpClient)

@@ -57,6 +57,20 @@ Module Program
     End Sub
 
     ''' <summary>
+    ''' Serves each connection to the port on a thread of its own.
+    ''' </summary>
+    Public Sub ListenTcp(ByVal port As Integer, ByVal serve As Action(Of Sockets.TcpClient))
+        Dim listener As New Sockets.TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Background(Sub()
+                       While True
+                           Dim client As Sockets.TcpClient = listener.AcceptTcpClient()
+                           Background(Sub() serve(client))
+                       End While
+                   End Sub)
+    End Sub
+
+    ''' <summary>
     ''' The provider's account in data.xml, as src/Web.config gives it to the back end.
     ''' </summary>
     Public Function Account(ByVal provider As String) As XElement

@@ -1,8 +1,6 @@
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
-Imports System.Threading
 
 ''' <summary>
 ''' Stand-in for the SQL Server database behind decisionLibraryConnString: enough TDS 7.4 for
@@ -14,14 +12,7 @@ Module SqlServer
     Private ReadOnly Columns As String() = {"ActionToTake", "SummaryInfo", "DetailedInfo"}
 
     Public Sub Start(ByVal port As Integer)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Background(Sub()
-                       While True
-                           Dim client As TcpClient = listener.AcceptTcpClient()
-                           Background(Sub() Serve(client))
-                       End While
-                   End Sub)
+        ListenTcp(port, AddressOf Serve)
     End Sub
 
     ''' <summary>
