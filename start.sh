@@ -8,7 +8,7 @@ top=$PWD
 run=$top/run
 
 stop() {
-  for p in "$run"/*.pid; do [ -f "$p" ] && kill "$(cat "$p")" 2>/dev/null; rm -f "$p"; done
+  for p in "$run"/*.pid; do [ -f "$p" ] && kill "$(cat "$p")" 2>/dev/null || true; rm -f "$p"; done
   return 0
 }
 if [ "$1" = stop ]; then stop; exit 0; fi
@@ -38,6 +38,8 @@ http {
       fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
       fastcgi_param PATH_INFO "";
       fastcgi_pass 127.0.0.1:9000;
+      # The service waits up to 60 s for the services it calls.
+      fastcgi_read_timeout 120s;
     }
   }
 }

@@ -46,7 +46,12 @@ Module Program
             End If
         Catch ex As Exception
             Console.WriteLine(ex)
-            Reply(context, 500, "text/plain", ex.Message)
+            ' A caller that has gone, or an answer already begun, can only be cut off.
+            Try
+                Reply(context, 500, "text/plain", ex.Message)
+            Catch
+                context.Response.Abort()
+            End Try
         End Try
     End Sub
 
