@@ -109,7 +109,7 @@ Public Class VehicleCheck
 
 
         ' This is the warden-name cache shared through Application state, keyed by attendant ID.
-        Dim dict As Dictionary(Of Integer, String) = CType(Application("wardenNames"), Dictionary(Of Integer, String))
+        Dim dict As Concurrent.ConcurrentDictionary(Of Integer, String) = CType(Application("wardenNames"), Concurrent.ConcurrentDictionary(Of Integer, String))
         Dim attendantName As String = ""
         Dim newEntry As Boolean = False
 
@@ -131,7 +131,7 @@ Public Class VehicleCheck
                     attendantName = getDataRes.attendantName
                     ' The request's attendant ID is the cache key, so later calls take the
                     ' parallel path for this warden. Failed lookups are not cached.
-                    dict.Add(getDataReq.attendantID, attendantName)
+                    dict(getDataReq.attendantID) = attendantName
                     Me.BuildLogString("Warden: " & attendantName & " saved successfully.", writeTimeStamp)
                 Else
                     Me.BuildLogString("HHQueryWS web service did not get data", writeTimeStamp)
@@ -335,6 +335,10 @@ Public Class VehicleCheck
                     ProcessError("HHQuery")
                     serviceFailure = True
                 End If
+            ElseIf newEntry = False Then
+                getDataProxy.Abort()
+                Me.BuildLogString("Call to HHQueryWS web service has timed out", writeTimeStamp)
+                ProcessError("HHQuery")
             End If
         Catch ex As Exception
             Me.BuildLogString("Error calling the HHQueryWS web service", writeTimeStamp)
@@ -416,7 +420,7 @@ Public Class VehicleCheck
                 permitParamList.Add(AddSqlParameter("@nvZone", SqlDbType.NVarChar, permitResponse(index).zone))
                 permitParamList.Add(AddSqlParameter("@decRenewalFees", SqlDbType.Decimal, permitResponse(index).renewalFees))
                 permitParamList.Add(AddSqlParameter("@bitRenewable", SqlDbType.Bit, permitResponse(index).renewable))
-                permitParamList.Add(AddSqlParameter("@intGracePeriod", SqlDbType.Bit, permitResponse(index).gracePeriod))
+                permitParamList.Add(AddSqlParameter("@intGracePeriod", SqlDbType.Int, permitResponse(index).gracePeriod))
 
                 permitLL.Add(permitParamList)
             Next
@@ -508,12 +512,14 @@ exitPoint:
 
         ' The whole call's log is built in logString and appended to the file in one write at the
         ' end. Nothing is written when debugOn is False, apart from an empty line.
-        tw = New System.IO.StreamWriter(logFileName, True)
-        tw = IO.TextWriter.Synchronized(tw)
+        SyncLock logLock
+            tw = New System.IO.StreamWriter(logFileName, True)
+            tw = IO.TextWriter.Synchronized(tw)
 
-        tw.WriteLine(logString)
-        tw.Close()
-        tw = Nothing
+            tw.WriteLine(logString)
+            tw.Close()
+            tw = Nothing
+        End SyncLock
 
         Return objResponse
 
@@ -550,6 +556,7 @@ exitPoint:
     Private hhLocale As String
 
     Private tw As IO.TextWriter
+    Private Shared ReadOnly logLock As New Object
     Private logString As String = Nothing
 
     ''' <summary>
@@ -591,6 +598,7 @@ exitPoint:
             objResponse.DetailedInfo = rdr("DetailedInfo")
 
         End If
+        rdr.Close()
 
         objResponse.IssueTicket = False
         objResponse.ContraventionCode = contraCode

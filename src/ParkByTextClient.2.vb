@@ -20,13 +20,18 @@ Partial Public Class ParkByTextClient
 
         Dim client As HttpClient = Me.application("PayByTextClient")
         ' The HttpClient comes from application state and is shared, so Accept is cleared before
-        ' adding to stop values piling up across calls.
-        client.DefaultRequestHeaders.Accept.Clear()
-        client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
+        ' adding to stop values piling up across calls. GetAsync copies the default headers
+        ' before it returns, so the lock covers every request's change and read of them.
+        Dim sending As Task(Of HttpResponseMessage)
+        SyncLock client
+            client.DefaultRequestHeaders.Accept.Clear()
+            client.DefaultRequestHeaders.Accept.Add(New MediaTypeWithQualityHeaderValue("application/json"))
 
-        ' Every value is escaped by QueryValue. An exception thrown by this call is outside the
-        ' Try below, so it reaches the caller instead of becoming ERROR_RESPONSE.
-        Dim response As HttpResponseMessage = Await client.GetAsync("?username=" + QueryValue(Me.application("PayByTextUserName")) + "&password=" + QueryValue(Me.application("PayByTextPassWord")) + "&vehicleReg=" + QueryValue(originalRequest.RegNumber) + "&locationCode=" + QueryValue(originalRequest.LocationId.ToString()))
+            ' Every value is escaped by QueryValue. An exception thrown by this call is outside the
+            ' Try below, so it reaches the caller instead of becoming ERROR_RESPONSE.
+            sending = client.GetAsync("?username=" + QueryValue(Me.application("PayByTextUserName")) + "&password=" + QueryValue(Me.application("PayByTextPassWord")) + "&vehicleReg=" + QueryValue(originalRequest.RegNumber) + "&locationCode=" + QueryValue(originalRequest.LocationId.ToString()))
+        End SyncLock
+        Dim response As HttpResponseMessage = Await sending
 
         Try
 

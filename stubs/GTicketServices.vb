@@ -69,11 +69,12 @@ Module GTicketServices
 
     ''' <summary>
     ''' "Success" with the warden's name and the names behind the IDs, when both the attendant and
-    ''' the location are known.
+    ''' the location are known; a location with answerSeconds is answered that much later.
     ''' </summary>
     Private Function HandheldData(ByVal data As XElement, ByVal request As XElement) As XElement
         Dim attendant As XElement = data.Elements(gt + "attendant").FirstOrDefault(Function(a) a.@id = Field(request, "attendantID"))
         Dim location As XElement = data.Elements(gt + "location").FirstOrDefault(Function(l) l.@id = Field(request, "locationID"))
+        If location?.@answerSeconds IsNot Nothing Then Threading.Thread.Sleep(1000 * CInt(location.@answerSeconds))
         Dim result As New XElement(gt + "HHQueryWSResponse")
         If attendant Is Nothing Then
             result.Add(New XElement(gt + "statusMessage", "Unknown attendant"))

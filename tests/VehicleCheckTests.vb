@@ -51,6 +51,43 @@ Public Class VehicleCheckTests
     End Sub
 
     <Fact>
+    Public Sub RepeatedFailuresEachGetTheMessage()
+        WithSetting("decisionLibraryConnString", "Server=127.0.0.1,14330;Database=gTicket;User Id=gticket;Password=gticket;Max Pool Size=1;Connect Timeout=3;",
+            Sub()
+                For attempt As Integer = 1 To 3
+                    Assert.Equal("Check the vehicle manually", Field(CheckVehicle("13G9999", attendant:=99), "actionToTake"))
+                Next
+            End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LateLocationLookupFailsTheCheck()
+        CheckVehicle("13G9999", attendant:=7)
+        ' The stand-in answers location 12 after 65 s, past the service's 60 s wait.
+        Dim answer = CheckVehicle("13G9999", attendant:=7, location:=12)
+        Assert.Equal("Check the vehicle manually", Field(answer, "actionToTake"))
+        Assert.Equal("false", Field(answer, "issueTicket"))
+    End Sub
+
+    ''' <summary>
+    ''' Checks at once for a warden not yet cached; PayByText makes each check long enough to overlap.
+    ''' </summary>
+    <Fact>
+    Public Sub ConcurrentChecksForNewWardenAllAnswer()
+        Net.ServicePointManager.FindServicePoint(New Uri(Url)).ConnectionLimit = 20
+        WithSetting("activeParkingSystem", "PARKBYTEXT",
+            Sub()
+                Dim answers(11) As XDocument
+                Dim callers = Enumerable.Range(0, answers.Length).Select(Function(i) New Threading.Thread(Sub() answers(i) = CheckVehicle("23D3001", attendant:=8))).ToList()
+                callers.ForEach(Sub(caller) caller.Start())
+                callers.ForEach(Sub(caller) caller.Join())
+                For Each answer In answers
+                    Assert.Equal("Valid parking payment found", Field(answer, "summaryInfo"))
+                Next
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub UnknownLocaleGivesNoMessageButNoTicket()
         Dim answer = CheckVehicle("13G9999", attendant:=99, locale:="fr")
         Assert.Null(Field(answer, "actionToTake"))

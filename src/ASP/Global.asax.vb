@@ -26,7 +26,7 @@ Public Class global_asax
         Application("writeTimeStamp") = writeTimeStamp
         Application("decisionLibraryConnString") = decisionLibraryConnString
 
-        Application("wardenNames") = New Dictionary(Of Integer, String)
+        Application("wardenNames") = New Concurrent.ConcurrentDictionary(Of Integer, String)
 
         Dim decisionMaker As DecisionLibrary.Welsanex.DecisionLibrary.DecisionMaker = Nothing
         Dim decisionsFilePath As String = Server.MapPath("DecisionRules.xml")
