@@ -25,14 +25,14 @@ Partial Public Class ParkMagicClient
 
     Public Overrides Async Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
         parkingCheckRequest = request
-        useBarcode = doBarcodeCheck
+        useBarcode = False
 
         Dim vehicleReference As String = request.RegNumber
         Dim parkMagicData As ParkingPaymentResponse = Await InvokeParkMagic(vehicleReference, request)
 
-        If (useBarcode AndAlso String.IsNullOrWhiteSpace(request.Barcode) = False) Then
+        If (doBarcodeCheck AndAlso String.IsNullOrWhiteSpace(request.Barcode) = False) Then
             If (parkMagicData.response_code = 1 OrElse parkMagicData.response_code = 2) Then
-                useBarcode = False
+                useBarcode = True
                 vehicleReference = request.Barcode    'throw barcode check out the window if a matching plate number is found
                 parkMagicData = Await InvokeParkMagic(vehicleReference, request)
             End If
@@ -53,11 +53,11 @@ Partial Public Class ParkMagicClient
         If (request.Latitude <> 0 AndAlso request.Longitude <> 0) Then
             Dim locationElement As XmlElement = parkMagicRequest.CreateElement("location")
             Dim latitudeElement As XmlElement = parkMagicRequest.CreateElement("latitude")
-            latitudeElement.InnerText = request.Latitude.ToString()
+            latitudeElement.InnerText = request.Latitude.ToString(CultureInfo.InvariantCulture)
             locationElement.AppendChild(latitudeElement)
 
             Dim longitudeElement As XmlElement = parkMagicRequest.CreateElement("longitude")
-            longitudeElement.InnerText = request.Longitude.ToString()
+            longitudeElement.InnerText = request.Longitude.ToString(CultureInfo.InvariantCulture)
             locationElement.AppendChild(longitudeElement)
 
             rootNode.AppendChild(locationElement)

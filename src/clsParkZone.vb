@@ -66,7 +66,7 @@ Public Class PayZoneClient
         Dim xsn As XmlSerializerNamespaces = New XmlSerializerNamespaces()
         xsn.Add("", "")
 
-        Dim indexingSerializer As New XmlSerializer(GetType(PayzoneRequest), {GetType(PayzoneHeader), GetType(PayzoneBody), GetType(ValidatePark)})
+        Dim indexingSerializer As XmlSerializer = requestSerializer
         Dim sw As New StringWriterUTF8()
         indexingSerializer.Serialize(sw, request, xsn)
         sw.Close()
@@ -74,8 +74,8 @@ Public Class PayZoneClient
         Return RemoveSpaceBetweenElements(sBuilder.ToString())
     End Function
     Private Async Function SendRequestAsync(serverIp As IPAddress, port As Integer, requestXml As String) As Task(Of String)
+        Dim client As TcpClient = New TcpClient()
         Try
-            Dim client As TcpClient = New TcpClient()
             Await client.ConnectAsync(serverIp, port)
             Dim ns As NetworkStream = client.GetStream()
 
@@ -111,11 +111,13 @@ Public Class PayZoneClient
             errorHandler.BuildLogString("Error invoking the Payzone API")
             errorHandler.ProcessError("Payzone", ex)
             Return vbNullString
+        Finally
+            client.Close()
         End Try
     End Function
     Private Function DecodeParkingResponse(ByVal response As String) As PayzoneResponse
 
-        Dim xmlSerializer = New XmlSerializer(GetType(PayzoneResponse), {GetType(ResponseHeader), GetType(ResponseBody), GetType(ResponseParkTag)})
+        Dim xmlSerializer = responseSerializer
         Dim reader As New StringReader(response)
         Dim responseXml = CType(xmlSerializer.Deserialize(reader), PayzoneResponse)
         Return responseXml
@@ -198,6 +200,9 @@ Public Class PayZoneClient
     ' Static variables
     ' ================
     '
+    ' A serializer built with extra types is not cached by the framework, so each is built once.
+    Private Shared ReadOnly requestSerializer As New XmlSerializer(GetType(PayzoneRequest), {GetType(PayzoneHeader), GetType(PayzoneBody), GetType(ValidatePark)})
+    Private Shared ReadOnly responseSerializer As New XmlSerializer(GetType(PayzoneResponse), {GetType(ResponseHeader), GetType(ResponseBody), GetType(ResponseParkTag)})
     Public Shared Sub ReadConfig(ByVal application As HttpApplicationState, ByVal configReader As AppSettingsReader)
 
         Dim payzoneUrl As String = CStr(configReader.GetValue("PayzoneUrl", GetType(String)))
@@ -213,23 +218,24 @@ Public Class PayZoneClient
     End Sub
 
     Private Shared Function FindRex(broadcastAddress As IPAddress, broadcastPort As Integer) As IPAddress
-        Dim s As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
+        Using s As Socket = New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
-        s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
-        s.ReceiveTimeout = 10000
+            s.SetSocketOption(SocketOptionLevel.Socket, SocketOptionName.Broadcast, 1)
+            s.ReceiveTimeout = 10000
 
-        Dim bCastIp As IPEndPoint = New IPEndPoint(broadcastAddress, broadcastPort)
-        Dim message As Byte() = System.Text.Encoding.ASCII.GetBytes("REX HELLO")
-        s.SendTo(message, bCastIp)
+            Dim bCastIp As IPEndPoint = New IPEndPoint(broadcastAddress, broadcastPort)
+            Dim message As Byte() = System.Text.Encoding.ASCII.GetBytes("REX HELLO")
+            s.SendTo(message, bCastIp)
 
-        Dim resp As Byte() = New Byte(1024) {}
+            Dim resp As Byte() = New Byte(1024) {}
 
-        Dim recvAddress = New IPEndPoint(IPAddress.Any, 0)
-        Dim tmpRecvEp As EndPoint = recvAddress
-        Dim recv As Integer = s.ReceiveFrom(resp, tmpRecvEp)
-        Dim respString = System.Text.Encoding.ASCII.GetString(resp, 0, recv)
+            Dim recvAddress = New IPEndPoint(IPAddress.Any, 0)
+            Dim tmpRecvEp As EndPoint = recvAddress
+            Dim recv As Integer = s.ReceiveFrom(resp, tmpRecvEp)
+            Dim respString = System.Text.Encoding.ASCII.GetString(resp, 0, recv)
 
-        Return CType(tmpRecvEp, IPEndPoint).Address
+            Return CType(tmpRecvEp, IPEndPoint).Address
+        End Using
 
     End Function
 
