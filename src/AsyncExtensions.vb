@@ -31,6 +31,8 @@ Module AsyncExtensions
                                   ' The original exception is dropped; EndXxx callers see only
                                   ' this generic message.
                                   tcs.TrySetException(New Exception("Async call failed"))
+                              ElseIf temp.IsCanceled Then
+                                  tcs.TrySetCanceled()
                               Else
                                   tcs.TrySetResult(temp.Result)
                               End If

@@ -42,8 +42,8 @@ Partial Public Class GoParkitClient
         Dim client As HttpClient = Me.application("GoParkitClient")
         Dim response = New ParkingPaymentResponse()
         ' The session token is cached in application state and shared by all requests. Login runs
-        ' only while no token is stored.
-        If (sessionGuid Is Nothing) Then
+        ' while no token is stored, or after a failed login stored an empty one.
+        If (String.IsNullOrEmpty(sessionGuid)) Then
             ' we don't want to get the token each time
             Dim login = New GetLoginRequest With {.emailAddress = Me.application("GoParkitUsername"), .password = Me.application("GoParkitPassword")}
 
@@ -90,6 +90,8 @@ Partial Public Class GoParkitClient
 
             Else
                 errorHandler.BuildLogString("Error invoking the GoParkit API: Status " & searchTicketx.StatusCode.ToString)
+                ' The token may have expired or been refused, so the next check logs in again.
+                Me.application("GoParkitSessionToken") = Nothing
                 errorHandler.ProcessError("GoParkit", Nothing, Nothing)
                 response.response_code = ERROR_RESPONSE
                 response.response_message = searchTicketx.ReasonPhrase

@@ -5,10 +5,11 @@ Imports Newtonsoft.Json.Linq
 
 ''' <summary>
 ''' Stand-in for the GoParkit API (JSON): GetLogin gives a session to the account in data.xml, and
-''' SearchParkingTicket gives a known session the GoParkit tickets of a registration number.
+''' SearchParkingTicket gives a session younger than the account's sessionSeconds the GoParkit
+''' tickets of a registration number.
 ''' </summary>
 Module GoParkitApi
-    Private ReadOnly Sessions As New ConcurrentDictionary(Of String, Boolean)
+    Private ReadOnly Sessions As New ConcurrentDictionary(Of String, DateTime)
 
     Public Sub Handle(ByVal context As HttpListenerContext, ByVal body As String)
         Dim request As JObject = JObject.Parse(body)
@@ -20,12 +21,14 @@ Module GoParkitApi
                     Return
                 End If
                 Dim session As String = Guid.NewGuid().ToString()
-                Sessions(session) = True
+                Sessions(session) = DateTime.Now
                 Console.WriteLine("GoParkit login: new session")
                 Answer(context, 200, New JObject(New JProperty("sessionGuid", session), New JProperty("status", "OK")))
 
             Case "/api/json/reply/SearchParkingTicket"
-                If Not Sessions.ContainsKey(If(request.Value(Of String)("sessionGuid"), "")) Then
+                Dim started As DateTime
+                If Not Sessions.TryGetValue(If(request.Value(Of String)("sessionGuid"), ""), started) OrElse
+                    DateTime.Now > started.AddSeconds(CDbl(Program.Account("GoParkit").@sessionSeconds)) Then
                     Answer(context, 401, New JObject(New JProperty("status", "Session not valid")))
                     Return
                 End If

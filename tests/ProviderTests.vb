@@ -44,12 +44,35 @@ Public Class ProviderTests
     End Sub
 
     <Fact>
-    Public Sub GoParkitPaidAndUnpaidWithOneLogin()
+    Public Sub GoParkitPaidAndUnpaidWithOneLoginPerSession()
         Dim stubsLog As String = Path.Combine(Root(), "run", "stubs.log")
         Dim logins As Func(Of Integer) = Function() Regex.Matches(File.ReadAllText(stubsLog), "GoParkit login").Count
         Dim before As Integer = logins()
-        WithSetting("activeParkingSystem", "GOPARKIT", Sub() AssertPaidAndUnpaid("24D4001"))
-        Assert.Equal(before + 1, logins())
+        WithSetting("activeParkingSystem", "GOPARKIT", Sub()
+                                                           AssertPaidAndUnpaid("24D4001")
+                                                           Assert.Equal(before + 1, logins())
+                                                           ' The stand-in's sessions last 10 s; the check that finds it
+                                                           ' expired fails, and the next one logs in again.
+                                                           Threading.Thread.Sleep(11000)
+                                                           CheckVehicle("24D4001")
+                                                           Assert.Equal("Valid parking payment found", Field(CheckVehicle("24D4001"), "summaryInfo"))
+                                                       End Sub)
+        Assert.Equal(before + 2, logins())
+    End Sub
+
+    Private Class CancelledClient
+        Inherits ParkingSystemClient
+        Public Overrides Function CheckVehicleAsync(request As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
+            Return Task.FromCanceled(Of ParkingPaymentResponse)(New Threading.CancellationToken(True))
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub CancelledProviderCallEndsWithAnError()
+        Dim client As New CancelledClient()
+        Dim pending As IAsyncResult = client.BeginCheckVehicle(Nothing, Nothing, Nothing)
+        Assert.True(pending.AsyncWaitHandle.WaitOne(5000))
+        Assert.ThrowsAny(Of Exception)(Function() client.EndCheckVehicle(pending))
     End Sub
 
     <Fact>
