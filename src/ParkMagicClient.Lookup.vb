@@ -29,10 +29,10 @@ Partial Public Class ParkMagicClient
     ''' <summary>
     ''' The function gets a ParkMagic response from the Barcode or Numberplate and process it
     ''' </summary>
-    ''' <param name="RegNumber">Can be Numberplate or Barcode</param>
+    ''' <param name="vehicleReference">Can be Numberplate or Barcode</param>
     ''' <param name="parkingRequest">The decision parameters</param>
     ''' <returns>Returns the ParkingPaymentResponse class</returns>
-    Private Async Function InvokeParkMagic(ByVal RegNumber As String, ByVal parkingRequest As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
+    Private Async Function InvokeParkMagic(ByVal vehicleReference As String, ByVal parkingRequest As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
         Me.parkingCheckRequest = parkingRequest
 
         Dim client As HttpClient = Me.application("parkMagicClient")
@@ -40,7 +40,7 @@ Partial Public Class ParkMagicClient
 
         Try
 
-            Dim requestDoc = EncodeRequest(RegNumber, parkingRequest)
+            Dim requestDoc = EncodeRequest(vehicleReference, parkingRequest)
             Dim httpContent = New StringContent(requestDoc.DocumentElement.OuterXml, Encoding.UTF8, "application/xml")
 
             ' An empty relative URI posts to the shared client's base address.

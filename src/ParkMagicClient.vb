@@ -117,15 +117,15 @@ Partial Public Class ParkMagicClient
         Return parkMagicData
     End Function
 
-    Private Function ParseResponseXML(parkMagicData As String) As List(Of List(Of SqlParameter))
+    Private Function ParseResponseXML(xmlResponse As String) As List(Of List(Of SqlParameter))
         Dim responseList As List(Of List(Of SqlParameter)) = New List(Of List(Of SqlParameter))()
 
-        If (parkMagicData IsNot Nothing) Then
+        If (xmlResponse IsNot Nothing) Then
             Dim xmlDoc As New XmlDocument()
             xmlDoc.XmlResolver = Nothing
             Dim nsmgr As XmlNamespaceManager = New XmlNamespaceManager(xmlDoc.NameTable)
 
-            xmlDoc.LoadXml(parkMagicData)
+            xmlDoc.LoadXml(xmlResponse)
 
             nsmgr.AddNamespace("root", "http://schemas.datacontract.org/2004/07/UCI.Models.ViewModels.Parking")
             nsmgr.AddNamespace("d2p1", "http://schemas.datacontract.org/2004/07/UCI.Models.DataModels")
@@ -138,14 +138,12 @@ Partial Public Class ParkMagicClient
 
                 For Each node As XmlNode In nodeList
                     Dim parameters As List(Of SqlParameter) = New List(Of SqlParameter)()
-                    Dim nvPlateNumber As String = node("d2p1:userReference").InnerText
-                    parameters.Add(AddSqlParameter("@nvPlateNumber", SqlDbType.NVarChar, nvPlateNumber))
+                    parameters.Add(AddSqlParameter("@nvPlateNumber", SqlDbType.NVarChar, node("d2p1:userReference").InnerText))
 
                     Dim nvExpiryTime As DateTime = DateTime.ParseExact(node("d2p1:expiryTime").InnerText, "dd/MM/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
                     parameters.Add(AddSqlParameter("@nvExpiryTime", SqlDbType.DateTime, nvExpiryTime))
 
-                    Dim nvZoneName As String = node("d2p1:zoneName").InnerText
-                    parameters.Add(AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, nvZoneName))
+                    parameters.Add(AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, node("d2p1:zoneName").InnerText))
 
                     parameters.Add(AddSqlParameter("@nvTariff", SqlDbType.NVarChar, "N"))
                     responseList.Add(parameters)
@@ -162,7 +160,7 @@ Partial Public Class ParkMagicClient
         application("parkMagicUrl") = parkMagicUrl
         application("parkMagicUsername") = CType(configReader.GetValue("parkMagicUsername", GetType(String)), String)
         application("parkMagicPassword") = CType(configReader.GetValue("parkMagicPassword", GetType(String)), String)
-        application("doBarcodeCheck") = CType(configReader.GetValue("doBarcodeCheck", GetType(Boolean)), String)
+        application("doBarcodeCheck") = CType(configReader.GetValue("doBarcodeCheck", GetType(Boolean)), Boolean)
         application("parkMagicClient") = CreateClient(parkMagicUrl, application)
     End Sub
 
