@@ -35,8 +35,7 @@ Partial Public Class GoParkitClient
 
     End Function
 
-    Private Async Function SearchParkingTicket(Regnumber As String) As Task(Of ParkingPaymentResponse)
-        Dim locationCode As String = Me.application("GoParkitUrl")
+    Private Async Function SearchParkingTicket(regNumber As String) As Task(Of ParkingPaymentResponse)
         Dim sessionGuid As String = Me.application("GoParkitSessionToken")
 
         Dim client As HttpClient = Me.application("GoParkitClient")
@@ -45,7 +44,7 @@ Partial Public Class GoParkitClient
         ' while no token is stored, or after a failed login stored an empty one.
         If (String.IsNullOrEmpty(sessionGuid)) Then
             ' we don't want to get the token each time
-            Dim login = New GetLoginRequest With {.emailAddress = Me.application("GoParkitUsername"), .password = Me.application("GoParkitPassword")}
+            Dim login = New GetLoginRequest With {.emailAddress = Me.application("GoParkitUserName"), .password = Me.application("GoParkitPassword")}
 
             Try
                 sessionGuid = Await Authenticate(client, login)
@@ -64,17 +63,16 @@ Partial Public Class GoParkitClient
                  .basedOnExpiry = False,
                  .validTicketsOnly = False,
                  .numDaysHistory = 1,
-                 .registrationNumber = Regnumber,
+                 .registrationNumber = regNumber,
                  .sessionGuid = sessionGuid
             }
 
         Dim searchTicket As SearchParkingTicketResponse = Nothing
         Try
-            Dim searchTicketx = Await client.PostAsJsonAsync(Of SearchParkingTicketRequest)("/api/json/reply/SearchParkingTicket", request)
+            Dim searchResponse = Await client.PostAsJsonAsync(Of SearchParkingTicketRequest)("/api/json/reply/SearchParkingTicket", request)
 
-            If searchTicketx.IsSuccessStatusCode Then
-                Dim parkings = Await searchTicketx.Content.ReadAsAsync(Of SearchParkingTicketResponse)()
-                searchTicket = parkings
+            If searchResponse.IsSuccessStatusCode Then
+                searchTicket = Await searchResponse.Content.ReadAsAsync(Of SearchParkingTicketResponse)()
 
                 ' Any returned item counts as PAYMENT_FOUND, and all items go to MapResponse. If
                 ' items is Nothing, Count throws and the Catch returns ERROR_RESPONSE.
@@ -89,12 +87,12 @@ Partial Public Class GoParkitClient
                 End If
 
             Else
-                errorHandler.BuildLogString("Error invoking the GoParkit API: Status " & searchTicketx.StatusCode.ToString)
+                errorHandler.BuildLogString("Error invoking the GoParkit API: Status " & searchResponse.StatusCode.ToString)
                 ' The token may have expired or been refused, so the next check logs in again.
                 Me.application("GoParkitSessionToken") = Nothing
                 errorHandler.ProcessError("GoParkit", Nothing, Nothing)
                 response.response_code = ERROR_RESPONSE
-                response.response_message = searchTicketx.ReasonPhrase
+                response.response_message = searchResponse.ReasonPhrase
             End If
 
         Catch ex As Exception

@@ -38,17 +38,14 @@ Partial Public Class GoParkitClient
             parameterList.Add(AddSqlParameter("@nvPlateNumber", SqlDbType.NVarChar, item.car.registrationNumber))
             ' Expiry is start plus duration in minutes: a 10:00 start with 90 gives 11:30. Both
             ' times are converted to local time before binding.
-            Dim issueDateTime As DateTime = DateAdd(DateInterval.Minute, item.duration, item.utcStart)
-            issueDateTime = issueDateTime.ToLocalTime()
-            parameterList.Add(AddSqlParameter("@nvExpiryTime", SqlDbType.DateTime, issueDateTime))
+            Dim expiryTime As DateTime = DateAdd(DateInterval.Minute, item.duration, item.utcStart)
+            expiryTime = expiryTime.ToLocalTime()
+            parameterList.Add(AddSqlParameter("@nvExpiryTime", SqlDbType.DateTime, expiryTime))
             parameterList.Add(AddSqlParameter("@nvStartTime", SqlDbType.DateTime, item.utcStart.ToLocalTime))
 
 
-            Dim zoneName As String = item.zone
-            parameterList.Add(AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, zoneName))
-
-            Dim VProduct As String = item.ticketType
-            parameterList.Add(AddSqlParameter("@nvTariff", SqlDbType.NVarChar, VProduct))
+            parameterList.Add(AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, item.zone))
+            parameterList.Add(AddSqlParameter("@nvTariff", SqlDbType.NVarChar, item.ticketType))
 
             ticketDataList.Add(parameterList)
         Next
