@@ -14,8 +14,6 @@ Partial Public Class ParkByTextClient
     Public Overrides Async Function InvokeParkSystem(ByVal RegNumber As String, originalRequest As ParkingCheckRequest) As Task(Of ParkingPaymentResponse)
         Dim responseObject As New ParkingPaymentResponse
 
-        Dim requestUrl = ""
-
         Dim responseText As String
 
         Dim client As HttpClient = Me.application("PayByTextClient")
@@ -56,13 +54,8 @@ Partial Public Class ParkByTextClient
 
                     singleParking.Add(Me.AddSqlParameter("@nvPlateNumber", SqlDbType.NVarChar, parkings.First.carReg))
 
-                    ' DateTime.Parse uses the server's current culture. An unparsable value throws
-                    ' and ends as ERROR_RESPONSE.
-                    Dim tempDate = DateTime.Parse(parkings.First.toDateTime)
-                    Dim tempStartDate = DateTime.Parse(parkings.First.fromDateTime)
-
-                    singleParking.Add(Me.AddSqlParameter("@nvExpiryTime", SqlDbType.DateTime, tempDate))
-                    singleParking.Add(Me.AddSqlParameter("@nvStartTime", SqlDbType.DateTime, tempStartDate))
+                    singleParking.Add(Me.AddSqlParameter("@nvExpiryTime", SqlDbType.DateTime, parkings.First.toDateTime))
+                    singleParking.Add(Me.AddSqlParameter("@nvStartTime", SqlDbType.DateTime, parkings.First.fromDateTime))
                     singleParking.Add(Me.AddSqlParameter("@nvZoneName", SqlDbType.NVarChar, parkings.First.locationCode))
                     singleParking.Add(Me.AddSqlParameter("@nvTariff", SqlDbType.NVarChar, "N"))
 
@@ -81,16 +74,12 @@ Partial Public Class ParkByTextClient
                     Dim combined As JObject = JObject.Parse(responseText)
                     Dim properties = combined.Children.ToList()
                     Dim p As JProperty
-                    Dim thisValue As String
                     Dim responseCodeValue As Integer
                     Dim responseTextValue As String
 
                     For Each p In properties
 
-                        Dim pReader = p.CreateReader()
-                        thisValue = p.Name
-
-                        Select Case thisValue
+                        Select Case p.Name
                             Case "responseCode"
                                 responseCodeValue = p.Value
                             Case "responseText"
