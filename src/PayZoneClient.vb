@@ -7,7 +7,6 @@ Imports System.Xml.Serialization
 Imports System.IO
 Imports System.Net
 Imports System.Web
-Imports mdlParkings.dlParkings
 Imports mdlGTisConstants
 Imports System.Net.Sockets
 Imports System.Data.SqlClient
@@ -66,12 +65,10 @@ Public Class PayZoneClient
         Dim xsn As XmlSerializerNamespaces = New XmlSerializerNamespaces()
         xsn.Add("", "")
 
-        Dim indexingSerializer As XmlSerializer = requestSerializer
         Dim sw As New StringWriterUTF8()
-        indexingSerializer.Serialize(sw, request, xsn)
+        requestSerializer.Serialize(sw, request, xsn)
         sw.Close()
-        Dim sBuilder As StringBuilder = sw.GetStringBuilder()
-        Return RemoveSpaceBetweenElements(sBuilder.ToString())
+        Return RemoveSpaceBetweenElements(sw.ToString())
     End Function
     Private Async Function SendRequestAsync(serverIp As IPAddress, port As Integer, requestXml As String) As Task(Of String)
         Dim client As TcpClient = New TcpClient()
@@ -91,20 +88,19 @@ Public Class PayZoneClient
             ' This is blocking...
             Dim sizeBuffer = New Byte(3) {}
             Dim bytes As Integer = ns.Read(sizeBuffer, 0, 4)
-            Dim resposeXMLLength As Integer = BitConverter.ToInt32(sizeBuffer, 0)
+            Dim responseXmlLength As Integer = BitConverter.ToInt32(sizeBuffer, 0)
             ' The reply can arrive in several reads, so the buffer is filled to the announced length.
-            response = New Byte(resposeXMLLength - 1) {}
+            response = New Byte(responseXmlLength - 1) {}
             bytes = 0
             Do
-                Dim read As Integer = ns.Read(response, bytes, resposeXMLLength - bytes)
+                Dim read As Integer = ns.Read(response, bytes, responseXmlLength - bytes)
                 If read = 0 Then Exit Do
                 bytes += read
-            Loop While bytes < resposeXMLLength
+            Loop While bytes < responseXmlLength
 
             sbResponse.Append(encoder.GetString(response, 0, bytes))
             'Must Flush the stream after a response
             ns.Flush()
-            client.Close()
             Return sbResponse.ToString()
 
         Catch ex As Exception
@@ -117,10 +113,8 @@ Public Class PayZoneClient
     End Function
     Private Function DecodeParkingResponse(ByVal response As String) As PayzoneResponse
 
-        Dim xmlSerializer = responseSerializer
         Dim reader As New StringReader(response)
-        Dim responseXml = CType(xmlSerializer.Deserialize(reader), PayzoneResponse)
-        Return responseXml
+        Return CType(responseSerializer.Deserialize(reader), PayzoneResponse)
     End Function
     Private Function MapResponse(ByVal response As PayzoneResponse) As ParkingPaymentResponse
         Dim parkingResponse = New ParkingPaymentResponse()
@@ -229,12 +223,10 @@ Public Class PayZoneClient
 
             Dim resp As Byte() = New Byte(1024) {}
 
-            Dim recvAddress = New IPEndPoint(IPAddress.Any, 0)
-            Dim tmpRecvEp As EndPoint = recvAddress
-            Dim recv As Integer = s.ReceiveFrom(resp, tmpRecvEp)
-            Dim respString = System.Text.Encoding.ASCII.GetString(resp, 0, recv)
+            Dim rexEndPoint As EndPoint = New IPEndPoint(IPAddress.Any, 0)
+            s.ReceiveFrom(resp, rexEndPoint)
 
-            Return CType(tmpRecvEp, IPEndPoint).Address
+            Return CType(rexEndPoint, IPEndPoint).Address
         End Using
 
     End Function
@@ -289,7 +281,7 @@ Public Class PayZoneClient
                     output.OrganisationName = CStr(dr("OrganisationName"))
                 Else
 
-                    output.Valid = "FALSE"
+                    output.Valid = False
                     output.Message = "NO MATCHING PAYZONE CREDENTIALS FOUND BY ORGANISATION IN SYSTEM"
 
                 End If
