@@ -550,7 +550,6 @@ exitPoint:
 
     Private serviceFailure As Boolean = False
 
-    Private m_maker As DecisionLibrary.Welsanex.DecisionLibrary.DecisionMaker
     Private contraCode As Integer
 
     Private hhLocale As String
@@ -564,9 +563,7 @@ exitPoint:
     ''' </summary>
     Private Function AddSqlParameter(ByVal name As String, ByVal dbType As SqlDbType, ByVal value As Object) As SqlParameter
 
-        Dim res As SqlParameter = Nothing
-
-        res = New SqlParameter(name, dbType)
+        Dim res As New SqlParameter(name, dbType)
         res.Value = value
 
         Return res
@@ -633,7 +630,7 @@ exitPoint:
     ''' The writeTimeStamp parameter hides the field, so callers can force a line without a
     ''' timestamp.
     ''' </summary>
-    Private Sub BuildLogString(ByVal STR As String, ByVal writeTimeStamp As Boolean) Implements IErrorHandler.BuildLogString
+    Private Sub BuildLogString(ByVal message As String, ByVal writeTimeStamp As Boolean) Implements IErrorHandler.BuildLogString
         'Check if the debugger is on
         If debugOn Then
             'Add a time-stamp record and add string that is passed in as input
@@ -643,9 +640,9 @@ exitPoint:
                 If writeTimeStamp Then
                     ' A line looks like "<revision> : <short date> <short time>   <message>"
                     ' followed by CRLF.
-                    logString = logString & serviceRevisionNumber & " : " & System.DateTime.Now.ToShortDateString & " " & System.DateTime.Now.ToShortTimeString() & "   " & STR & vbCrLf
+                    logString = logString & serviceRevisionNumber & " : " & System.DateTime.Now.ToShortDateString & " " & System.DateTime.Now.ToShortTimeString() & "   " & message & vbCrLf
                 Else
-                    logString = logString & serviceRevisionNumber & " : " & STR & vbCrLf
+                    logString = logString & serviceRevisionNumber & " : " & message & vbCrLf
                 End If
 
             Catch ex As Exception

@@ -27,8 +27,7 @@ Partial Public Class ParkingSystemClient
     End Function
 
     Protected Function AddSqlParameter(name As String, dbType As SqlDbType, value As Object) As SqlParameter
-        Dim parameter As SqlParameter = Nothing
-        parameter = New SqlParameter(name, dbType)
+        Dim parameter As New SqlParameter(name, dbType)
         parameter.Value = value
 
         Return parameter

@@ -86,23 +86,23 @@ Public Class global_asax
 
     Private Sub LogMaintenance()
 
-        ' kiloByte holds 1024 * 1024 = 1,048,576, so the check below rotates the log once it
+        ' megaByte holds 1024 * 1024 = 1,048,576, so the check below rotates the log once it
         ' reaches 8 * 1,048,576 = 8,388,608 bytes.
-        Dim kiloByte As Long = (1024) * (1024)
+        Dim megaByte As Long = (1024) * (1024)
         Dim fi As IO.FileInfo
         ' Any failure in this block is swallowed, so startup carries on appending to the existing
         ' log.
         Try
             fi = New System.IO.FileInfo(logFileName)
             If fi.Exists Then
-                If ((fi.Length / kiloByte) >= 8) Then
+                If ((fi.Length / megaByte) >= 8) Then
 
                     ' If the path has no backslash the index is -1, so the short name is the whole
                     ' path and the archive is created by relative path.
                     Dim indexOfLastSlash As Integer = logFileName.LastIndexOf("\")
-                    Dim lengthOfImageName As Integer = logFileName.Length - 1 - indexOfLastSlash
+                    Dim lengthOfShortName As Integer = logFileName.Length - 1 - indexOfLastSlash
 
-                    Dim logFileNameShort As String = logFileName.Substring(indexOfLastSlash + 1, lengthOfImageName)
+                    Dim logFileNameShort As String = logFileName.Substring(indexOfLastSlash + 1, lengthOfShortName)
                     ' For C:\Logs\service.log the backslash is at index 7, so the short name is
                     ' service.log (length 19 - 1 - 7 = 11). The tick count keeps two rotations on
                     ' the same day from colliding. The date text follows the server culture.
