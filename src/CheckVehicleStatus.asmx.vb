@@ -295,11 +295,11 @@ Public Class VehicleCheck
                         ' 0 means records were found, 1 means none and 2 means an error. Only 0
                         ' passes responseList to the decision module.
                         Select Case parkingRes.response_code
-                            Case 0
+                            Case PAYMENT_FOUND
                                 Me.BuildLogString("Parking client found virtual permits, sending to decision making module", writeTimeStamp)
-                            Case 1
+                            Case NO_PAYMENT
                                 Me.BuildLogString("Parking client found  did not find virtual permits", writeTimeStamp)
-                            Case 2
+                            Case ERROR_RESPONSE
                                 Me.BuildLogString("Error calling the Parking web service: " & parkingRes.response_message, writeTimeStamp)
                                 ProcessError("Parking System")
                         End Select
@@ -449,7 +449,7 @@ Public Class VehicleCheck
         End If
 
         ' parkingLL stays an empty list unless the parking client returned code 0.
-        If Not parkingRes Is Nothing AndAlso parkingRes.response_code = 0 Then
+        If Not parkingRes Is Nothing AndAlso parkingRes.response_code = PAYMENT_FOUND Then
             parkingLL = parkingRes.responseList
         End If
 

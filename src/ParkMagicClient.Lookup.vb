@@ -14,7 +14,7 @@ Partial Public Class ParkMagicClient
 
         Dim firstPass = Await InvokeParkMagic(originalRequest.RegNumber, originalRequest)
 
-        If firstPass.response_code = 1 And doBarcodeCheck Then
+        If firstPass.response_code = NO_PAYMENT And doBarcodeCheck Then
             If Not originalRequest.Barcode Is Nothing Then
                 ' The barcode result replaces the plate result entirely, including when it is an
                 ' error.

@@ -31,7 +31,7 @@ Partial Public Class ParkMagicClient
         Dim parkMagicData As ParkingPaymentResponse = Await InvokeParkMagic(vehicleReference, request)
 
         If (doBarcodeCheck AndAlso String.IsNullOrWhiteSpace(request.Barcode) = False) Then
-            If (parkMagicData.response_code = 1 OrElse parkMagicData.response_code = 2) Then
+            If (parkMagicData.response_code = NO_PAYMENT OrElse parkMagicData.response_code = ERROR_RESPONSE) Then
                 useBarcode = True
                 vehicleReference = request.Barcode    'throw barcode check out the window if a matching plate number is found
                 parkMagicData = Await InvokeParkMagic(vehicleReference, request)
@@ -95,22 +95,22 @@ Partial Public Class ParkMagicClient
                 Dim responseNode As XmlNode = xmlDoc.SelectSingleNode("//root:ParkedUsers/root:status/d2p1:response", nsmgr)
                 If (responseNode.InnerText = "No information found. User is not parked in this area." OrElse responseNode.InnerText = "User not found.") Then
                     errorHandler.BuildLogString("ParkMagic API, no data found for '" + plateNumberOrBarcode + "'")
-                    parkMagicData.response_code = 1
+                    parkMagicData.response_code = NO_PAYMENT
                 Else
                     errorHandler.BuildLogString("ParkMagic API return erorr, " + responseNode.InnerText)
                     errorHandler.ProcessError("ParkMagic", Nothing, responseNode.InnerText)
-                    parkMagicData.response_code = 2
+                    parkMagicData.response_code = ERROR_RESPONSE
                     parkMagicData.response_message = responseNode.InnerText
                 End If
             Else
                 errorHandler.BuildLogString("ParkMagic API returned data for '" + plateNumberOrBarcode + "'")
-                parkMagicData.response_code = 0
+                parkMagicData.response_code = PAYMENT_FOUND
                 parkMagicData.responseList = ParseResponseXML(xmlResponse)
             End If
         Catch ex As Exception
             errorHandler.BuildLogString("Error invoking the ParkMagic API: " + ex.ToString())
             errorHandler.ProcessError("ParkMagic", ex, Nothing)
-            parkMagicData.response_code = 2
+            parkMagicData.response_code = ERROR_RESPONSE
             parkMagicData.response_message = ex.Message
         End Try
 

@@ -9,6 +9,6 @@ Public Class ParkingPaymentResponse
     Public Sub New()
         Me.responseList = Nothing
         Me.response_message = ""
-        Me.response_code = 2
+        Me.response_code = ERROR_RESPONSE
     End Sub
 End Class

@@ -120,7 +120,7 @@ Public Class PayZoneClient
         Dim parkingResponse = New ParkingPaymentResponse()
 
         If response.header.ResponseCode = 0 Then
-            parkingResponse.response_code = 0
+            parkingResponse.response_code = PAYMENT_FOUND
             parkingResponse.responseList = New List(Of List(Of SqlParameter))()
             Dim parameters As List(Of SqlParameter) = New List(Of SqlParameter)()
 
@@ -137,12 +137,12 @@ Public Class PayZoneClient
             errorHandler.BuildLogString("Payzone API returned data for '" & response.body.parktag.NumberPlate & "'")
 
         ElseIf (response.header.ResponseCode = 312 Or response.header.ResponseCode = 316) Then
-            parkingResponse.response_code = 1
+            parkingResponse.response_code = NO_PAYMENT
             parkingResponse.response_message = response.header.errorMessage
 
             errorHandler.BuildLogString("Payzone API: No payment found.")
         Else
-            parkingResponse.response_code = 2
+            parkingResponse.response_code = ERROR_RESPONSE
             parkingResponse.response_message = response.header.errorMessage
 
             errorHandler.BuildLogString("Error invoking the Payzone API: Status " & response.header.errorMessage)
