@@ -1,8 +1,8 @@
 Namespace mdlGTisConstants
     ''' <summary>
-    ''' Response codes of the outside services, as VehicleCheck reads them: 0 found, 1 none, 2 error.
+    ''' Response codes of the outside services, as VehicleCheck reads them (DecisionLibrary.ResponseCodes).
     ''' </summary>
     Public Enum ExternalServiceCodes
-        Internal_Error = 2
+        Internal_Error = ERROR_RESPONSE
     End Enum
 End Namespace
